@@ -121,7 +121,11 @@ Public Class StockItem
     Public Sub New(ByVal TM As Tally)
         MyBase.New()
 
-        _TM = New Tally
+        If TM IsNot Nothing Then
+            _TM = TM
+        Else
+            _TM = New Tally
+        End If
         'define all the error messages
         InitializeErrors()
 
@@ -147,10 +151,9 @@ Public Class StockItem
 
         'add all the errors
         _TM.AddErrorToList(1, _ErrorMsg(1))
-        ' Codes 1 to 3 are registered at construction; code 3 is cleared only when a non-null
-        ' object is assigned to ObjTally.
+        ' Codes 1 and 2 are registered at construction; code 3 only when ObjTally is set to
+        ' Nothing.
         _TM.AddErrorToList(2, _ErrorMsg(2))
-        _TM.AddErrorToList(3, _ErrorMsg(3))
 
         _ArrCostMethod(1) = "At Zero Cost"
         _ArrCostMethod(2) = "Avg. Cost"
@@ -219,12 +222,12 @@ Public Class StockItem
             Name = _TM.ReverseConvXML(_ItemName)
         End Get
         Set(ByVal Value As String)
-            ' An empty value is ignored and the previous name is kept.
+            ' An empty value keeps the previous name and re-adds error 1.
             If _TM.IsNotEmpty(Value) Then
                 _ItemName = _TM.ConvXML(Value)
+                _TM.RemoveErrorFromList(1)
             Else
-
-
+                _TM.AddErrorToList(1, _ErrorMsg(1))
             End If
         End Set
     End Property
@@ -240,8 +243,9 @@ Public Class StockItem
         Set(ByVal Value As String)
             If _TM.IsNotEmpty(Value) Then
                 _ParentName = _TM.ConvXML(Value)
+                _TM.RemoveErrorFromList(2)
             Else
-
+                _TM.AddErrorToList(2, _ErrorMsg(2))
             End If
         End Set
     End Property
@@ -851,12 +855,13 @@ Public Class GSTRate
         ' Only the first entry supplies the state-wise rates; an empty list writes no rate
         ' details.
         If _GSTRate.Count > 0 Then
+            _GSTRate(0).TallyVersion = Me.TallyVersion
             sXML.Append(_GSTRate(0).Create())
         End If
-        ' Slabs are written only for item-rate calculation, one slab per entry of Rate.
+        ' Slabs are written only for item-rate calculation, one slab per entry of SlabRates.
         If _RateBasedOn = GSTCalculateOn.ON_ITEM_RATE Then
             Dim objRate As GSTRateList
-            For Each objRate In _GSTRate
+            For Each objRate In _GSTSlabRates
                 objRate.TallyVersion = Me.TallyVersion
                 sXML.Append(objRate.Slab())
             Next
@@ -928,7 +933,7 @@ Public Class GSTRateList
         Dim sXML As New StringBuilder
         sXML.Append("<GSTSLABRATES.LIST>" & vbCrLf)
         sXML.Append("<TAXABILITY>Taxable</TAXABILITY>" & vbCrLf)
-        sXML.Append("<"c, CInt(ItemRate))
+        sXML.Append(String.Format("<ITEMRATE>{0}</ITEMRATE>" & vbCrLf, ItemRate))
         ' The version test here is reversed relative to Create but picks the same names for each
         ' version.
         If TallyVersion < 3 Then

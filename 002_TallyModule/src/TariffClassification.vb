@@ -186,7 +186,9 @@ Public Class TariffClassification
             Event_string = Event_string & "<SCHEDULESERIALNUMBER>" & _ScheduleSNO & "</SCHEDULESERIALNUMBER>" & vbCrLf
         End If
 
-        Event_string = Event_string & "<VATCOMMODITYCODE>" & "23424" & "</VATCOMMODITYCODE>" & vbCrLf
+        If CommodityCode IsNot Nothing Then
+            Event_string = Event_string & "<VATCOMMODITYCODE>" & _CommodityCode & "</VATCOMMODITYCODE>" & vbCrLf
+        End If
 
         Event_string = Event_string & "</TARIFFCLASSIFICATION>" & vbCrLf
 

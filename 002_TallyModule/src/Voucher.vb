@@ -396,7 +396,7 @@ Public MustInherit Class VoucherBase
             Return _Address
         End Get
         Set(ByVal value As List(Of String))
-            If _Address IsNot Nothing Then
+            If value IsNot Nothing Then
                 _Address = value
             End If
         End Set
