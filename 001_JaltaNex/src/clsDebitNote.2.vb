@@ -31,7 +31,7 @@ Partial Public Class clsDebitNote
                                                               Key .ItemName = grouping.ItemName,
                                                               Key .ItemID = grouping.ItemID}) _
                                                              .Where(Function(group) group.Count > 1).ToList
-            If Not mDuplicateItems Is Nothing AndAlso mDuplicateItems.Count = 1 Then
+            If Not mDuplicateItems Is Nothing AndAlso mDuplicateItems.Count > 0 Then
                 ShowExceptionERP("Invoice No.- " & InvNo & vbCrLf & " item name " & mDuplicateItems.Max(Function(group) group.Key.ItemName) & vbCrLf & " Duplicate rows found in import file.")
                 Return False
             End If
@@ -336,7 +336,7 @@ Partial Public Class clsDebitNote
                             DtItemGSTRate = DtItemGSTRate.Select("itemid =" & _Connection.CheckNull(mInvoiceItem.ItemID, GetType(Integer)) & " And applicabledate <= '" & Format(InvoiceDate, "dd-MMM-yyyy") & "' ").CopyToDataTable()
                         End If
                     End If
-                    If Not DtCheckGSTItemOnRate Is Nothing AndAlso Not DtItemGSTRate Is Nothing AndAlso DtItemGSTRate.Rows.Count > 0 AndAlso (Not _PartyGSTTypeId = 2 Or Not _PartyGSTTypeId = 4) Then
+                    If Not DtCheckGSTItemOnRate Is Nothing AndAlso Not DtItemGSTRate Is Nothing AndAlso DtItemGSTRate.Rows.Count > 0 AndAlso (Not _PartyGSTTypeId = 2 And Not _PartyGSTTypeId = 4) Then
                         Dim drHSN() As DataRow
                         Dim IsRateAtNone As Boolean = False
                         drHSN = GST_GetGSTRate(DtItemGSTRate, _SelectedPartyStateID, mInvoiceItem.ItemID, _PartyGSTTypeId, _BranchStateId, _Connection.CheckNull(_ShippingStateId, GetType(Integer)), _Connection.CheckNull(_BillingStateId, GetType(Integer)), _Connection.CheckNull(_ShippingCountryId, GetType(Integer)), _Connection.CheckNull(_BillingCountryId, GetType(Integer)), False, IsCalculationBasedOnGSTAssesable, IsRateAtNone)

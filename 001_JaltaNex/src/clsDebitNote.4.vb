@@ -60,7 +60,7 @@ Partial Public Class clsDebitNote
             For Each _InvoiceGSTItem As InvoiceGSTItem In _InvoiceItemGSTList
                 ' The Item_Total argument is replaced here for each row. SingleOrDefault gives 0
                 ' when no invoice item matches and throws when two invoice items share the ItemID.
-                Item_Total = _InvoiceItemList.Where(Function(v) v.ItemID = _InvoiceGSTItem.ItemId).Select(Function(item) item.ItemAmount).SingleOrDefault
+                Item_Total = _InvoiceItemList.Where(Function(v) v.ItemID = _InvoiceGSTItem.gstItemid).Select(Function(item) item.ItemAmount).SingleOrDefault
 
                 ' Every row but the last gets a share rounded to 4 places, and the last gets the
                 ' remainder, so the shares always add up to newFormulaValue. Example: 1000 over
@@ -191,10 +191,9 @@ Partial Public Class clsDebitNote
                         End With
                         If SelectRow("taxid") = "-20" Then
                         End If
-                        ' Overwritten even when the summed amount is 0, so an earlier amount does
-                        ' not linger.
-                        SelectRow("Amount") = formulaValue
-                        SelectRow("Result") = formulaValue
+                        ' The row's amount is overwritten even when the summed amount is 0, so an
+                        ' earlier amount does not linger.
+                        SelectRow("newformulavalue") = formulaValue
                     End If
                     dt.AcceptChanges()
                 End If

@@ -16,7 +16,7 @@ End Class
 ''' This is one line of a debit note. Gross, discount and item amounts are worked out from the other
 ''' properties each time they are read, rather than stored.
 ''' </summary>
-Public Class DNBItem
+Public Class InvoiceItem
 
     Protected _ItemName As String = ""
     ''' <summary>
@@ -187,7 +187,7 @@ Public Class DNBItem
             If DiscountPer <> 0 Then
                 itemamt = Math.Round(ItemGrossAmount - ((ItemGrossAmount * DiscountPer) / 100), 2, MidpointRounding.AwayFromZero)
             ElseIf Not DiscountAmount = 0 Then
-                itemamt = ItemGrossAmount + DiscountAmount
+                itemamt = ItemGrossAmount - DiscountAmount
             Else
                 itemamt = ItemGrossAmount
             End If
@@ -413,16 +413,12 @@ Public Class DNBItem
         End Set
     End Property
 
-    Protected _InwardChallanDetailID As UInt16 = 0
-    ''' <summary>
-    ''' UInt16 holds only 0 to 65535. An Integer ID above that, or a negative one, throws
-    ''' OverflowException when converted on assignment.
-    ''' </summary>
-    Public Property InwardChallanDetailID() As UInt16
+    Protected _InwardChallanDetailID As Integer = 0
+    Public Property InwardChallanDetailID() As Integer
         Get
             Return _InwardChallanDetailID
         End Get
-        Set(ByVal value As UInt16)
+        Set(ByVal value As Integer)
             _InwardChallanDetailID = value
         End Set
     End Property
@@ -484,6 +480,43 @@ Public Class DNBItem
         End Set
     End Property
 
+    Protected _IsParty As Boolean = False
+    ''' <summary>
+    ''' When any item of the note has this set, ValidateMasters reads the freight amounts from the
+    ''' item attribute.
+    ''' </summary>
+    Public Property IsParty() As Boolean
+        Get
+            Return _IsParty
+        End Get
+        Set(ByVal value As Boolean)
+            _IsParty = value
+        End Set
+    End Property
+
+    Protected _ChargesTypeId As Integer = 0
+    ''' <summary>
+    ''' 1 marks a freight line.
+    ''' </summary>
+    Public Property ChargesTypeId() As Integer
+        Get
+            Return _ChargesTypeId
+        End Get
+        Set(ByVal value As Integer)
+            _ChargesTypeId = value
+        End Set
+    End Property
+
+    Protected _BalanceAmount As Double = 0
+    Public Property BalanceAmount() As Double
+        Get
+            Return _BalanceAmount
+        End Get
+        Set(ByVal value As Double)
+            _BalanceAmount = value
+        End Set
+    End Property
+
     Protected _ItemFreightFromItemAttribute As Boolean
     Public Property ItemFreightFromItemAttribute() As Boolean
         Get
@@ -542,7 +575,7 @@ End Class
 ''' with and are rounded to two decimals, half away from zero, on every read. For example, 2.345
 ''' returns 2.35 and -2.345 returns -2.35.
 ''' </summary>
-Public Class DNBGSTItem
+Public Class InvoiceGSTItem
 
     Protected invoiceid As Integer = 0
     Protected _invoicedetailid As Integer = 0
@@ -707,7 +740,7 @@ Public Class DNBGSTItem
 
 End Class
 
-Public Class DNBOtherTax
+Public Class InvoiceOtherTax
 
     Protected _OtherTaxName As String = ""
     Protected _OtherTaxRate As Double = 0

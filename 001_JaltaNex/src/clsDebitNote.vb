@@ -194,7 +194,7 @@ Partial Public Class clsDebitNote : Inherits clsUtility : Implements IERP_Sales
         Get
             ' This is recomputed from the item amounts on every read, so the cached field
             ' always follows the current list. With no items added, the total is 0.
-            _GrossTotal = _InvoiceItemList.Sum(Function(p) p.Amount)
+            _GrossTotal = _InvoiceItemList.Sum(Function(p) p.ItemAmount)
             Return _GrossTotal
         End Get
     End Property
@@ -541,7 +541,7 @@ Partial Public Class clsDebitNote : Inherits clsUtility : Implements IERP_Sales
     ''' <summary>
     ''' GST items are kept apart from _InvoiceItemList, so they do not count toward GrossTotal.
     ''' </summary>
-    Dim _InvoiceItemListGST As List(Of InvoiceGSTItem)
+    Dim _InvoiceItemListGST As New List(Of InvoiceGSTItem)
 
     Public Function AddInvoiceGSTItem(ByVal invItem As InvoiceGSTItem) As InvoiceGSTItem
         _InvoiceItemListGST.Add(invItem)
@@ -779,6 +779,19 @@ Partial Public Class clsDebitNote : Inherits clsUtility : Implements IERP_Sales
         End Try
 
         Return IsError
+    End Function
+
+    ''' <summary>
+    ''' Imports the note: resolves the masters, then works out the taxes of the template. Returns
+    ''' the tax rows, with NetTotal and the items' VAT/CST values set, or Nothing after a
+    ''' ShowExceptionERP message.
+    ''' </summary>
+    Public Function ImportSale() As DataTable Implements IERP_Sales.ImportSale
+        If ValidateMasters() = False Then
+            Return Nothing
+        End If
+        dtTaxes_VAT = _Connection.ReturnDataTable("SELECT taxid, rate, lower(taxname) AS taxname FROM acc_taxmaster WHERE taxtypeid=$1 AND taxid>0 AND isactive=true", Nothing, False, {2})
+        Return CalculateTax(TaxTemplateID)
     End Function
 
 End Class
