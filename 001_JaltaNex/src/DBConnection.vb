@@ -35,9 +35,7 @@ Public Class DBConnection
     Public Function ReturnDataTable(ByVal strQuery As String, Optional ByVal objTransaction As PgSqlTransaction = Nothing, Optional ByVal bTransBegin As Boolean = False, Optional ByVal Parameters As Object() = Nothing) As DataTable
         Dim dt As New DataTable
         Using objCommand As PgSqlCommand = NewCommand(strQuery, _Conn, objTransaction, bTransBegin, Parameters)
-            Using objReader As IDataReader = objCommand.ExecuteReader()
-                dt.Load(objReader)
-            End Using
+            Call New PgSqlDataAdapter(objCommand).Fill(dt)
         End Using
         Return dt
     End Function
@@ -55,13 +53,9 @@ Public Class DBConnection
     ''' The first cell converted to the type; 0, False or "" when there is no row or it is null.
     ''' </summary>
     Public Function ReturnData(ByVal strQuery As String, ByVal ReturnType As Type, Optional ByRef objTransaction As PgSqlTransaction = Nothing, Optional ByVal bTransBegin As Boolean = False, Optional ByVal Parameters As Object() = Nothing) As Object
-        Dim objValue As Object = Nothing
-        Using objCommand As PgSqlCommand = NewCommand(strQuery, _Conn, objTransaction, bTransBegin, Parameters)
-            Using objReader As IDataReader = objCommand.ExecuteReader()
-                If objReader.Read() And objReader.FieldCount > 0 Then objValue = objReader.GetValue(0)
-            End Using
-        End Using
-        Return CheckNull(objValue, ReturnType)
+        If bTransBegin And objTransaction Is Nothing Then objTransaction = _Conn.BeginTransaction()
+        Dim objRow As DataRow = ReturnRecord(strQuery, objTransaction, False, Parameters)
+        Return CheckNull(If(objRow Is Nothing, Nothing, objRow(0)), ReturnType)
     End Function
 
     Public Function ExecuteQuery(ByVal strQuery As String, ByVal objConnection As PgSqlConnection, ByVal objTransaction As PgSqlTransaction, ByVal bTransBegin As Boolean, Optional ByVal Parameters As Object() = Nothing) As Integer

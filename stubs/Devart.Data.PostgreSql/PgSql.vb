@@ -60,25 +60,57 @@ End Class
 ''' </summary>
 Public Class PgSqlCommand
     Implements IDisposable
-    Dim _Command As NpgsqlCommand
+    Friend ReadOnly Inner As NpgsqlCommand
 
     Public Sub New(ByVal CommandText As String, ByVal Connection As PgSqlConnection, Optional ByVal Transaction As PgSqlTransaction = Nothing)
-        _Command = New NpgsqlCommand(CommandText, Connection.Inner, Transaction?.Inner)
+        Inner = New NpgsqlCommand(CommandText, Connection.Inner, Transaction?.Inner)
     End Sub
 
     Public Sub AddParameter(ByVal Value As Object)
-        _Command.Parameters.Add(New NpgsqlParameter With {.Value = If(Value, DBNull.Value)})
+        Inner.Parameters.Add(New NpgsqlParameter With {.Value = If(Value, DBNull.Value)})
     End Sub
 
     Public Function ExecuteNonQuery() As Integer
-        Return _Command.ExecuteNonQuery()
-    End Function
-
-    Public Function ExecuteReader() As IDataReader
-        Return _Command.ExecuteReader()
+        Return Inner.ExecuteNonQuery()
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        _Command.Dispose()
+        Inner.Dispose()
     End Sub
+End Class
+
+''' <summary>
+''' Fills a table from the command's rows; a date comes as a Date, as the replaced provider gives it.
+''' </summary>
+Public Class PgSqlDataAdapter
+    Dim _Command As PgSqlCommand
+
+    Public Sub New(ByVal SelectCommand As PgSqlCommand)
+        _Command = SelectCommand
+    End Sub
+
+    Public Function Fill(ByVal dt As DataTable) As Integer
+        Using objReader As NpgsqlDataReader = _Command.Inner.ExecuteReader()
+            For i As Integer = 0 To objReader.FieldCount - 1
+                Dim sName As String = objReader.GetName(i)
+                If dt.Columns.Contains(sName) Then sName = sName & i
+                dt.Columns.Add(sName, If(objReader.GetFieldType(i) Is GetType(DateOnly), GetType(Date), objReader.GetFieldType(i)))
+            Next
+            Dim objValues(objReader.FieldCount - 1) As Object
+            While objReader.Read()
+                For i As Integer = 0 To objReader.FieldCount - 1
+                    If objReader.IsDBNull(i) Then
+                        objValues(i) = DBNull.Value
+                    ElseIf dt.Columns(i).DataType Is GetType(Date) Then
+                        objValues(i) = objReader.GetDateTime(i)
+                    Else
+                        objValues(i) = objReader.GetValue(i)
+                    End If
+                Next
+                dt.Rows.Add(objValues)
+            End While
+        End Using
+        dt.AcceptChanges()
+        Return dt.Rows.Count
+    End Function
 End Class
