@@ -5,18 +5,11 @@ Imports Npgsql
 ''' the Npgsql package.
 ''' </summary>
 Public Class PgSqlConnection
-    Implements IDisposable
     Friend ReadOnly Inner As NpgsqlConnection
 
     Public Sub New(ByVal ConnectionString As String)
         Inner = New NpgsqlConnection(ConnectionString)
     End Sub
-
-    Public ReadOnly Property State() As ConnectionState
-        Get
-            Return Inner.State
-        End Get
-    End Property
 
     Public Sub Open()
         Inner.Open()
@@ -25,10 +18,6 @@ Public Class PgSqlConnection
     Public Function BeginTransaction() As PgSqlTransaction
         Return New PgSqlTransaction(Me, Inner.BeginTransaction())
     End Function
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Inner.Dispose()
-    End Sub
 End Class
 
 Public Class PgSqlTransaction
