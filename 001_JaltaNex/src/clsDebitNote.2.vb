@@ -57,7 +57,7 @@ Partial Public Class clsDebitNote
         Dim IsParty As Boolean = False
         ' If any item row has IsParty set, freight amounts are read from the item attribute value
         ' as NUMERIC. Otherwise the freight columns are 0.
-        IsParty = _Connection.CheckNull(_InvoiceItemList.Max(Function(r) r.IsParty), GetType(Boolean))
+        IsParty = _Connection.CheckNull(_InvoiceItemList.Any(Function(r) r.IsParty), GetType(Boolean))
 
         ' All masters are fetched in one query and tagged by mtype. Names and codes are
         ' lowercased, so the DataTable filters below must compare against lowercased text.
@@ -69,7 +69,7 @@ Partial Public Class clsDebitNote
                                      & " LEFT JOIN (select 'item' as mtype,itemid as id,lower(itemname) as name,itemcategory,coalesce(conversion,0) as conversion," _
                                      & " coalesce(denominator,0) as denominator," & IIf(IsParty, "CAST(iv.valuename as NUMERIC(18,2))", "0") & " as itemfreightamount,coalesce(parentitemid,0) as parentitemid " _
                                      & " from stor_itemmaster itm LEFT JOIN stor_itemattributevalue iv ON iv.attributevalueid=itm.attributevalue4 ) pitem " _
-                                     & " ON pitem.id=itm.parentitemid where itm.isactive=true and lower(itm.itemname) in (" & mItemList.ToLower & ") or lower(itm.itemcode) in (" & mItemList.ToLower & ") "
+                                     & " ON pitem.id=itm.parentitemid where itm.isactive=true and (lower(itm.itemname) in (" & mItemList.ToLower & ") or lower(itm.itemcode) in (" & mItemList.ToLower & ")) "
 
         mSelect = mSelect _
                                     & " union all select 'party' as mtype,'' as code,partyid as id,lower(partyname) as name,0 as itemcategory,0 as conversion,0 as denominator,0 as itemfreightamount,0 as parentitemid ,'' as pname,0 as pitemcategory,1 as pconversion,1 as pdenominator,0 as pitemfreightamount,COALESCE(stateid,0) stateid from comn_partymaster where lower(partyname)='" & _PartyName.ToLower.Replace("'", "''") & "' " _
@@ -89,7 +89,7 @@ Partial Public Class clsDebitNote
         dtparty = Connection.ReturnDataTable("Select partyid, COALESCE(gstpartytype,0) gstpartytype from comn_partymaster")
         If _PartyID = 0 Then
             DtRows = Nothing
-            DtRows = mValidateMasters.Select("mtype='party' and name='" & _PartyName.ToLower & "'")
+            DtRows = mValidateMasters.Select("mtype='party' and name='" & _PartyName.ToLower.Replace("'", "''") & "'")
             If DtRows.Count = 0 Then
                 ShowExceptionERP(InvNo & "Party: " & _PartyName & " not found in database")
                 Return False
@@ -99,7 +99,7 @@ Partial Public Class clsDebitNote
         End If
         If _BranchID = 0 Then
             DtRows = Nothing
-            DtRows = mValidateMasters.Select("mtype='branch' and name='" & _BranchName.ToLower & "'")
+            DtRows = mValidateMasters.Select("mtype='branch' and name='" & _BranchName.ToLower.Replace("'", "''") & "'")
             If DtRows.Count = 0 Then
                 ShowExceptionERP(InvNo & "Branch: [ " & _BranchName & " ] not found in database")
                 Return False
@@ -119,7 +119,7 @@ Partial Public Class clsDebitNote
         End If
         If _TaxTemplateID = 0 Or TaxTemplateID = -1 Then
             DtRows = Nothing
-            DtRows = mValidateMasters.Select("mtype='tt' and name='" & _TaxTemplateName.ToLower & "'")
+            DtRows = mValidateMasters.Select("mtype='tt' and name='" & _TaxTemplateName.ToLower.Replace("'", "''") & "'")
             If DtRows.Count = 0 Then
                 ' A tax template name containing "none" that is not found marks the invoice as
                 ' non-taxable (-1) instead of failing.
@@ -134,7 +134,7 @@ Partial Public Class clsDebitNote
             End If
         End If
         DtRows = Nothing
-        DtRows = mValidateMasters.Select("mtype='vt' and name='" & SalesVoucherType.ToLower & "'")
+        DtRows = mValidateMasters.Select("mtype='vt' and name='" & SalesVoucherType.ToLower.Replace("'", "''") & "'")
         If DtRows.Count = 0 Then
             ' An unknown voucher type is not an error; it falls back to 340.
             _SalesVoucherTypeID = 340
@@ -144,7 +144,7 @@ Partial Public Class clsDebitNote
 
         If _BranchStateId = 0 Then
             DtRows = Nothing
-            DtRows = mValidateMasters.Select("mtype='branch' and name='" & _BranchName.ToLower & "'")
+            DtRows = mValidateMasters.Select("mtype='branch' and name='" & _BranchName.ToLower.Replace("'", "''") & "'")
             If DtRows.Count = 0 Then
                 ShowExceptionERP(InvNo & "Branch State Id: [ " & _BranchName & " ] not found in database")
                 Return False
@@ -154,7 +154,7 @@ Partial Public Class clsDebitNote
         End If
         If _SelectedPartyStateID = 0 Then
             DtRows = Nothing
-            DtRows = mValidateMasters.Select("mtype='party' and name='" & _PartyName.ToLower & "'")
+            DtRows = mValidateMasters.Select("mtype='party' and name='" & _PartyName.ToLower.Replace("'", "''") & "'")
             If DtRows.Count = 0 Then
                 ShowExceptionERP(InvNo & "Party State Id: [ " & _PartyName & " ] not found in database")
                 Return False
@@ -403,7 +403,7 @@ Partial Public Class clsDebitNote
             For Each mDr As DataRow In _OtherFieldList.Select("")
                 If Val(mDr("fieldid")) = 0 Then
                     DtRows = Nothing
-                    DtRows = mValidateMasters.Select("mtype='otherfields' and name='" & mDr("fieldname").ToString.ToLower & "'")
+                    DtRows = mValidateMasters.Select("mtype='otherfields' and name='" & mDr("fieldname").ToString.ToLower.Replace("'", "''") & "'")
                     If DtRows.Count = 0 Then
                         ShowExceptionERP(InvNo & "Other Field: [ " & mDr("fieldname") & " ] not found in database")
                         Return False
@@ -422,7 +422,7 @@ Partial Public Class clsDebitNote
             If Val(mDr("fieldid")) = 0 Then
                 DtRows = Nothing
                 ' Invoice other fields are matched only against fields defined for SI.
-                DtRows = mValidateMasters.Select("mtype='otherfieldssi' and name='" & mDr("fieldname").ToString.ToLower & "'")
+                DtRows = mValidateMasters.Select("mtype='otherfieldssi' and name='" & mDr("fieldname").ToString.ToLower.Replace("'", "''") & "'")
                 If DtRows.Count = 0 Then
                     ShowExceptionERP(InvNo & "Other Field Invoice: [ " & mDr("fieldname") & " ] not found in database")
                     Return False

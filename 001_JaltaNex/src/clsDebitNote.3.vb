@@ -158,8 +158,8 @@ Partial Public Class clsDebitNote
                     End If
                 End If
             Next
-            ' Any exception while computing a row is swallowed, so that row keeps whatever
-            ' newformulavalue it already had and the loop moves on to the next row.
+            ' An exception while computing a row stops the calculation: it is reported through
+            ' ShowExceptionERP and Nothing is returned.
             Try
                 dtTaxes.AcceptChanges()
                 ' This selects earlier rows, by taxorder, that have a formula and are added to the
@@ -180,7 +180,7 @@ Partial Public Class clsDebitNote
                 ' has a formula, as selected by queryvalue.
                 If (Val(dr("taxid")) = -4 Or Val(dr("taxid")) = -5 Or Val(dr("taxid")) = -6 Or Val(dr("taxid")) = -7 Or Val(dr("taxid")) = -8) AndAlso _Connection.CheckNull(dr("addedwithvatledger"), GetType(Boolean)) = False Then
                     dr("newformulavalue") = Math.Round((totalamount + _Connection.CheckNull(dtTaxes.Compute("sum(newformulavalue)", queryvalue), GetType(Decimal))), rounding, MidpointRounding.AwayFromZero)
-                ElseIf _Connection.CheckNull(dr("addedwithvatledger"), GetType(Boolean)) = False AndAlso dr("taxid") <> -1 Then
+                ElseIf _Connection.CheckNull(dr("addedwithvatledger"), GetType(Boolean)) = False AndAlso dr("taxid") <> -1 AndAlso _Connection.CheckNull(dr("newformula"), GetType(String)) <> "" Then
                     Dim Percent As Double = _Connection.CheckNull(dr("rate"), GetType(Double))
                     ' A zero rate means the formula result is taken in full.
                     If Percent = 0 Then
@@ -188,7 +188,8 @@ Partial Public Class clsDebitNote
                     End If
                     ' The substituted newformula is evaluated as a DataTable expression and then
                     ' multiplied by the rate. For example, "[0]" with an item total of 1000
-                    ' becomes "1000", and at 5% this gives 50.00.
+                    ' becomes "1000", and at 5% this gives 50.00. A row with no formula, such as
+                    ' an other tax or the round-off, keeps the amount it already has.
                     dr("newformulavalue") = Math.Round((Val(dtTaxes.Compute(_Connection.CheckNull(dr("newformula"), GetType(String)), "")) * Percent / 100), rounding, MidpointRounding.AwayFromZero)
                 End If
 
@@ -208,7 +209,8 @@ Partial Public Class clsDebitNote
                     End If
                 End If
             Catch ex As Exception
-
+                ShowExceptionERP(InvNo & "Tax: [ " & dr("taxname") & " ] " & ex.Message)
+                Return Nothing
             End Try
             ' Only the last non-surcharge CST row (type 1) or VAT row (type 2) outside the VAT
             ' ledger is kept. taxablevalue needs newformula to be a plain number at this point.

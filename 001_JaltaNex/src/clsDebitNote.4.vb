@@ -58,9 +58,10 @@ Partial Public Class clsDebitNote
         If _GrossTotal > 0 Then
 
             For Each _InvoiceGSTItem As InvoiceGSTItem In _InvoiceItemGSTList
-                ' The Item_Total argument is replaced here for each row. SingleOrDefault gives 0
-                ' when no invoice item matches and throws when two invoice items share the ItemID.
-                Item_Total = _InvoiceItemList.Where(Function(v) v.ItemID = _InvoiceGSTItem.gstItemid).Select(Function(item) item.ItemAmount).SingleOrDefault
+                ' The Item_Total argument is replaced here for each row. The n-th row of an item
+                ' takes the amount of the item's n-th invoice line, and 0 when there is none.
+                Dim ItemLine As Integer = _InvoiceItemGSTList.TakeWhile(Function(g) g IsNot _InvoiceGSTItem).Count(Function(g) g.gstItemid = _InvoiceGSTItem.gstItemid)
+                Item_Total = _InvoiceItemList.Where(Function(v) v.ItemID = _InvoiceGSTItem.gstItemid).Select(Function(item) item.ItemAmount).ElementAtOrDefault(ItemLine)
 
                 ' Every row but the last gets a share rounded to 4 places, and the last gets the
                 ' remainder, so the shares always add up to newFormulaValue. Example: 1000 over
@@ -360,9 +361,9 @@ Partial Public Class clsDebitNote
 
                 Else
                     If R("altdecimalplace") = 0 Then
-                        Return If(Denominator = 0, 0, Math.Ceiling(Denominator * Quantity / Conversion))
+                        Return If(Conversion = 0, 0, Math.Ceiling(Denominator * Quantity / Conversion))
                     Else
-                        Return If(Denominator = 0, 0, Math.Round(Denominator * Quantity / Conversion, _Connection.CheckNull(R("altdecimalplace"), GetType(Integer), False), MidpointRounding.AwayFromZero))
+                        Return If(Conversion = 0, 0, Math.Round(Denominator * Quantity / Conversion, _Connection.CheckNull(R("altdecimalplace"), GetType(Integer), False), MidpointRounding.AwayFromZero))
                     End If
 
                 End If

@@ -78,6 +78,32 @@ Public Class DebitNoteTests
         objNote.StoreName = "Old Store"
         Assert.Null(objNote.ImportSale())
         Assert.Equal("Invoice No:T/1 Store: [ Old Store ] not found in database", objNote.ExceptionMessage)
+        objNote = NewNote("Sharma Traders", "GST Sales", New InvoiceItem With {.ItemName = "OP01", .BaseQty = 1, .Rate = 100})
+        Assert.Null(objNote.ImportSale())
+        Assert.Equal("Invoice No:T/1 Item: [ OP01 ] not found in database", objNote.ExceptionMessage)
+    End Sub
+
+    <Fact>
+    Public Sub NamesWithAnApostropheAreFound()
+        Dim objNote As clsDebitNote = NewNote("D'Souza Traders", "GST Sales", New InvoiceItem With {.ItemName = "Brass Valve", .BaseQty = 1, .Rate = 100})
+        objNote.AddOtherDetail("Driver's Name", "Ravi")
+        Assert.NotNull(objNote.ImportSale())
+        Assert.Equal(4, objNote.PartyID)
+        Assert.NotEqual(0, objNote.GetOtherDetailList.Rows(0)("fieldid"))
+    End Sub
+
+    <Fact>
+    Public Sub AnItemOnTwoLinesIsTaxedOnEachLine()
+        Dim dtTaxes As DataTable = NewNote("Patel Exports", "GST Sales", New InvoiceItem With {.ItemName = "Cotton Shirt", .BaseQty = 1, .Rate = 900},
+                                           New InvoiceItem With {.ItemName = "Cotton Shirt", .BaseQty = 1, .Rate = 1500}).ImportSale()
+        Assert.Equal(225D, Amount(dtTaxes, "IGST"))
+    End Sub
+
+    <Fact>
+    Public Sub AFormulaThatCannotBeWorkedOutStopsTheImport()
+        Dim objNote As clsDebitNote = NewNote("Sharma Traders", "Bad Formula Sales", New InvoiceItem With {.ItemName = "Brass Valve", .BaseQty = 1, .Rate = 100})
+        Assert.Null(objNote.ImportSale())
+        Assert.StartsWith("Invoice No:T/1 Tax: [ packing charges ] ", objNote.ExceptionMessage)
     End Sub
 
     <Fact>
@@ -170,6 +196,7 @@ Public Class DebitNoteTests
         Assert.Equal(2.5, objNote.UOMConversion(1, 25, False))
         Assert.Equal(20.0, objNote.UOMConversion(1, 2, True))
         Assert.Equal(0.0, objNote.UOMConversion(2, 2, True))
+        Assert.Equal(0.0, objNote.UOMConversion(4, 25, False))
     End Sub
 End Class
 
