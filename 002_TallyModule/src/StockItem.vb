@@ -76,6 +76,7 @@ Public Class StockItem
         MyBase.New()
 
         InitializeComponent()
+        InitializeErrors()
     End Sub
 
     <System.Diagnostics.DebuggerNonUserCode()> _

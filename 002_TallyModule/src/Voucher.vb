@@ -141,7 +141,7 @@ Public MustInherit Class VoucherBase
             If _ReferenceDate Is Nothing Then
                 Return Nothing
             Else
-                Return DateValue(_ReferenceDate)
+                Return Date.ParseExact(_ReferenceDate, "yyyyMMdd", Globalization.CultureInfo.InvariantCulture)
             End If
         End Get
         Set(ByVal value As Date)
@@ -307,7 +307,7 @@ Public MustInherit Class VoucherBase
     End Property
     Public Property EffectiveDate() As Date
         Get
-            Return DateValue(_EffectiveDate)
+            Return If(_EffectiveDate Is Nothing, Nothing, Date.ParseExact(_EffectiveDate, "yyyyMMdd", Globalization.CultureInfo.InvariantCulture))
         End Get
         Set(ByVal value As Date)
             ' Stored in the same yyyyMMdd form that EFFECTIVEDATE expects, so VchBaseXML
@@ -585,7 +585,7 @@ Public MustInherit Class VoucherBase
         _XmlString = _XmlString & "<VOUCHERTYPENAME>" & _VchType & "</VOUCHERTYPENAME>" & vbCrLf
 
         If _VoucherNo IsNot Nothing Then
-            _XmlString = _XmlString & "<VOUCHERNUMBER>" & Me._VoucherNo & "</VOUCHERNUMBER>" & vbCrLf
+            _XmlString = _XmlString & "<VOUCHERNUMBER>" & _TM.ConvXML(Me._VoucherNo) & "</VOUCHERNUMBER>" & vbCrLf
         End If
 
         ' DATE is always written. An unset voucher date is formatted from the default Date
@@ -629,7 +629,7 @@ Public MustInherit Class VoucherBase
             _XmlString = _XmlString & "<EXCISEUNITNAME>" & Me._ExciseUnit & "</EXCISEUNITNAME>" & vbCrLf
         End If
 
-        If _PostedBy IsNot Nothing Then _XmlString = _XmlString & "<ENTEREDBY>" & _PostedBy & "</ENTEREDBY>" & vbCrLf
+        If _PostedBy IsNot Nothing Then _XmlString = _XmlString & "<ENTEREDBY>" & _TM.ConvXML(_PostedBy) & "</ENTEREDBY>" & vbCrLf
         If Not String.IsNullOrEmpty(_ResidenceCountry) Then
             _XmlString = _XmlString & String.Format("<COUNTRYOFRESIDENCE>{0}</COUNTRYOFRESIDENCE>" + vbCrLf, _ResidenceCountry)
         End If

@@ -126,6 +126,10 @@ Public Class StockItemTests
         objItem.ObjTally = Nothing
         objItem.Create()
         Assert.EndsWith("Tally object is not initialize", objItem.GetErrorDetail)
+        objItem = New StockItem With {.ObjTally = Servers.NewTally, .Name = "Nut", .Parent = "Primary", .ItemCostingMethod = CostingMethod.FIFO}
+        objItem.Create()
+        Assert.Equal(TallyResult.Create, objItem.GetResult)
+        Assert.Contains("<COSTINGMETHOD>FIFO</COSTINGMETHOD>", objItem.GetLastXML)
     End Sub
 
     <Fact>
@@ -196,6 +200,16 @@ Public Class VoucherTests
         Dim sXML As String = objVoucher.CreateXML("X")
         Assert.Contains("<ADDRESS>12 Mall Road</ADDRESS>", sXML)
         Assert.Contains("<STATENAME>Jammu&amp;Kashmir</STATENAME>", sXML)
+    End Sub
+
+    <Fact>
+    Public Sub DatesReadBackAsSet()
+        Dim objVoucher As New Voucher With {.VchType = VoucherType.Sales, .ReferenceDate = #4/12/2024#}
+        Assert.Equal(Nothing, objVoucher.EffectiveDate)
+        objVoucher.EffectiveDate = #4/11/2024#
+        Assert.Equal(#4/12/2024#, objVoucher.ReferenceDate)
+        Assert.Equal(#4/11/2024#, objVoucher.EffectiveDate)
+        Assert.Contains("<REFERENCEDATE>20240412</REFERENCEDATE><EFFECTIVEDATE>20240411</EFFECTIVEDATE>", objVoucher.CreateXML("X"))
     End Sub
 End Class
 
