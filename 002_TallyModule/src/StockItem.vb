@@ -60,7 +60,7 @@ Public Class StockItem
     Private _MasterId As Integer = 0
     Private _ActionType As TallyAction = TallyAction.Create
     Private _GSTRate As GSTRate = New GSTRate
-    Private _GSTTypeOfSypply As GSTTYPEOFSUPPLY = GSTTYPEOFSUPPLY.GOODS
+    Private _GSTTypeOfSupply As GSTTYPEOFSUPPLY = GSTTYPEOFSUPPLY.GOODS
 
     <System.Diagnostics.DebuggerNonUserCode()> _
     Public Sub New(ByVal container As System.ComponentModel.IContainer)
@@ -505,10 +505,10 @@ Public Class StockItem
 
     Public Property GSTSupplyType() As GSTTYPEOFSUPPLY
         Get
-            Return _GSTTypeOfSypply
+            Return _GSTTypeOfSupply
         End Get
         Set(ByVal value As GSTTYPEOFSUPPLY)
-            _GSTTypeOfSypply = value
+            _GSTTypeOfSupply = value
         End Set
     End Property
 
@@ -583,12 +583,10 @@ Public Class StockItem
         ' The master id is sent as the lookup key only for Alter and Delete; Create sends no id.
         If _ActionType = TallyAction.Alter Or _ActionType = TallyAction.Delete Then
             sXML = sXML & " TagName=""MasterId""  TagValue=""" & _MasterId & """"
-        Else
-            sXML = sXML & ""
         End If
 
 
-        sXML = sXML & " ACTION=""" & _ActionType.ToString & """ NAME=""" & _ItemName & """" & " RESERVEDNAME=""""" & ">" & vbCrLf
+        sXML = sXML & " ACTION=""" & _ActionType.ToString & """ NAME=""" & _ItemName & """ RESERVEDNAME="""">" & vbCrLf
 
 
         'Language names
@@ -655,14 +653,14 @@ Public Class StockItem
         ' never written explicitly.
         If (_OpeningStock <> 0) Then sXML = sXML & "<OPENINGBALANCE>" & _OpeningStock & "</OPENINGBALANCE>" & vbCrLf
         If (_Rate <> 0) Then sXML = sXML & "<OPENINGRATE>" & _Rate & "</OPENINGRATE>" & vbCrLf
-        Dim goodowName As String
+        Dim godownName As String
 
         ' Each godown gets its own block, and the full excise detail list is repeated inside every
         ' block; with no godowns, excise details are not written at all.
-        For Each goodowName In _GodownName
+        For Each godownName In _GodownName
             sXML = sXML & "<EXCISEITEMGODOWN.LIST>" & vbCrLf
             sXML = sXML & "<EXCISEALLOCTYPE>Default</EXCISEALLOCTYPE>" & vbCrLf
-            sXML = sXML & "<EXCISEGODOWNNAME>" & _TM.ConvXML(goodowName) & "</EXCISEGODOWNNAME>" & vbCrLf
+            sXML = sXML & "<EXCISEGODOWNNAME>" & _TM.ConvXML(godownName) & "</EXCISEGODOWNNAME>" & vbCrLf
             sXML = sXML & "<EXCISEREPUNITSSTR>U</EXCISEREPUNITSSTR>" & vbCrLf
             sXML = sXML & "<EXCISEREPDENOMINATOR> 1</EXCISEREPDENOMINATOR>" & vbCrLf
             sXML = sXML & "<EXCISEBOM.LIST>       </EXCISEBOM.LIST>" & vbCrLf
@@ -676,9 +674,9 @@ Public Class StockItem
             End If
             sXML = sXML & "<EXCISEMRPRATES.LIST>       </EXCISEMRPRATES.LIST>" & vbCrLf
             sXML = sXML & "</EXCISEITEMGODOWN.LIST>" & vbCrLf
-        Next goodowName
+        Next godownName
         ' GST Configuration
-        sXML &= String.Format("<GSTTYPEOFSUPPLY>{0}</GSTTYPEOFSUPPLY>" & vbCrLf, _GSTTypeOfSypply.ToString)
+        sXML &= String.Format("<GSTTYPEOFSUPPLY>{0}</GSTTYPEOFSUPPLY>" & vbCrLf, _GSTTypeOfSupply.ToString)
         ' The version must be copied before Create, because GSTRate picks its tag layout from it.
         _GSTRate.TallyVersion = Me._TM._TallyVersion
         sXML &= _GSTRate.Create()
@@ -735,7 +733,7 @@ Public Class StockItem
                 .MethodOfCalc = Tax_Calc_Method.On_Duty_Value
             End If
             .TypeOfDuty = DutyType
-            .Rate = IIf(IsDBNull(Rate), 0, Rate) ' For Handling Non Required Excise Rate Null values
+            .Rate = Rate
         End With
         _ExciseDetail.Add(objItemExcise)
 
@@ -829,8 +827,6 @@ Public Class GSTRate
     End Property
     Public Function Create() As String
         Dim sXML As New StringBuilder
-        Dim intCounter As Integer
-        intCounter = 1
         sXML.Append("<GSTAPPLICABLE>&#4; Applicable</GSTAPPLICABLE>" & vbCrLf)
         sXML.Append("<GSTDETAILS.LIST>" & vbCrLf)
         sXML.Append(String.Format("<APPLICABLEFROM>{0}</APPLICABLEFROM>" & vbCrLf, Me._ApplicableFrom))
@@ -844,14 +840,14 @@ Public Class GSTRate
             sXML.Append("<SRCOFGSTDETAILS>Specify Details Here</SRCOFGSTDETAILS>" & vbCrLf)
         Else
             sXML.Append(String.Format("<HSNCODE>{0}</HSNCODE>" & vbCrLf, _HSNCode))
-            sXML.Append(String.Format("<HSNMASTERNAME></HSNMASTERNAME>" & vbCrLf))
-            sXML.Append(String.Format("<HSN></HSN>" & vbCrLf))
+            sXML.Append("<HSNMASTERNAME></HSNMASTERNAME>" & vbCrLf)
+            sXML.Append("<HSN></HSN>" & vbCrLf)
         End If
         sXML.Append(String.Format("<TAXABILITY>{0}</TAXABILITY>" & vbCrLf, Me._Taxable.ToString.Replace("_", " ")))
-        sXML.Append(String.Format("<ISREVERSECHARGEAPPLICABLE>No</ISREVERSECHARGEAPPLICABLE>" & vbCrLf))
-        sXML.Append(String.Format("<ISNONGSTGOODS>No</ISNONGSTGOODS>" & vbCrLf))
-        sXML.Append(String.Format("<GSTINELIGIBLEITC>No</GSTINELIGIBLEITC>" & vbCrLf))
-        sXML.Append(String.Format("<STATEWISEDETAILS.LIST>" & vbCrLf))
+        sXML.Append("<ISREVERSECHARGEAPPLICABLE>No</ISREVERSECHARGEAPPLICABLE>" & vbCrLf)
+        sXML.Append("<ISNONGSTGOODS>No</ISNONGSTGOODS>" & vbCrLf)
+        sXML.Append("<GSTINELIGIBLEITC>No</GSTINELIGIBLEITC>" & vbCrLf)
+        sXML.Append("<STATEWISEDETAILS.LIST>" & vbCrLf)
         sXML.Append(String.Format("<STATENAME>{0}</STATENAME>" & vbCrLf, Me._StateName))
         ' Only the first entry supplies the state-wise rates; an empty list writes no rate
         ' details.
@@ -868,9 +864,9 @@ Public Class GSTRate
             Next
         End If
 
-        sXML.Append(String.Format("</STATEWISEDETAILS.LIST>" & vbCrLf))
-        sXML.Append(String.Format("<TEMPGSTDETAILSLABRATES.LIST>       </TEMPGSTDETAILSLABRATES.LIST>" & vbCrLf))
-        sXML.Append(String.Format("</GSTDETAILS.LIST>" & vbCrLf))
+        sXML.Append("</STATEWISEDETAILS.LIST>" & vbCrLf)
+        sXML.Append("<TEMPGSTDETAILSLABRATES.LIST>       </TEMPGSTDETAILSLABRATES.LIST>" & vbCrLf)
+        sXML.Append("</GSTDETAILS.LIST>" & vbCrLf)
         ' This block is the counterpart of the version check above, so both checks must use the
         ' same threshold.
         If TallyVersion >= 3 Then
@@ -922,12 +918,12 @@ Public Class GSTRateList
     End Function
     Private Function Rate(ByVal TaxType As String, ByVal TaxRate As Decimal) As String
         Dim sXML As New StringBuilder
-        sXML.Append(String.Format("<RATEDETAILS.LIST>" & vbCrLf))
+        sXML.Append("<RATEDETAILS.LIST>" & vbCrLf)
         sXML.Append(String.Format("<GSTRATEDUTYHEAD>{0}</GSTRATEDUTYHEAD>" & vbCrLf, TaxType))
         ' Every head is written with the same valuation type, whatever its rate.
-        sXML.Append(String.Format("<GSTRATEVALUATIONTYPE>Based on Value</GSTRATEVALUATIONTYPE>" & vbCrLf))
+        sXML.Append("<GSTRATEVALUATIONTYPE>Based on Value</GSTRATEVALUATIONTYPE>" & vbCrLf)
         sXML.Append(String.Format("<GSTRATE>{0}</GSTRATE>" & vbCrLf, TaxRate))
-        sXML.Append(String.Format("</RATEDETAILS.LIST>" & vbCrLf))
+        sXML.Append("</RATEDETAILS.LIST>" & vbCrLf)
         Return sXML.ToString
     End Function
     Public Function Slab() As String

@@ -143,8 +143,6 @@ Public Class TariffClassification
         ' attributes and relies on NAME alone.
         If _ActionType = TallyAction.Alter Or _ActionType = TallyAction.Delete Then
             Event_string = Event_string & " TagName=""MasterId""  TagValue=""" & _MasterId & """"
-        Else
-            Event_string = Event_string & ""
         End If
 
         ' RESERVEDNAME is always sent empty. NAME carries the converted tariff name.

@@ -165,8 +165,6 @@ Partial Public Class Unit
 
         If _ActionType = TallyAction.Alter Or _ActionType = TallyAction.Delete Then
             Event_string = Event_string & " TagName=""MasterId""  TagValue=""" & _MasterId & """"
-        Else
-            Event_string = Event_string & ""
         End If
 
         ' The short name is the record's NAME. The full unit name goes in ORIGINALNAME.

@@ -53,7 +53,6 @@ Public MustInherit Class VoucherBase
     ''' VchBaseXML.
     ''' </summary>
     Private _StateName, _PartyGSTINNo, _ConsigneeGSTIN As String
-    ''''''''GSTR Change
 
     Private _ConsigneePANNo As String = String.Empty
 
@@ -61,7 +60,6 @@ Public MustInherit Class VoucherBase
     ''' Not_Applicable makes VchBaseXML use the free-text StateName instead of this enum.
     ''' </summary>
     Private _state As State = State.Not_Applicable
-    '''''''End
 
     Protected Friend _UserForGodownTransfer As YesNo = YesNo.No
 
@@ -80,7 +78,7 @@ Public MustInherit Class VoucherBase
     Private _EICheckPost As String = ""
     Private _BasicPlaceOfReceipt As String = ""
     Private _ShipVesselNo As String = ""
-    Private _ShipDodumentNo As String = ""
+    Private _ShipDocumentNo As String = ""
     Private _BillOfEntryNo As String = ""
     Private _BillOfEntryDate As String = ""
     Private _PortCode As String = ""
@@ -237,7 +235,7 @@ Public MustInherit Class VoucherBase
     End Property
     Public Property VchType() As VoucherType
         Get
-            Return _TM.ReverseConvXML(_VoucherType)
+            Return _VoucherType
         End Get
         Set(ByVal value As VoucherType)
             _VoucherType = value
@@ -475,10 +473,10 @@ Public MustInherit Class VoucherBase
     End Property
     Public Property ShipDodumentNo() As String
         Get
-            Return _ShipDodumentNo
+            Return _ShipDocumentNo
         End Get
         Set(ByVal value As String)
-            _ShipDodumentNo = value
+            _ShipDocumentNo = value
         End Set
     End Property
     Public Property BillOfEntryNo As String
@@ -526,7 +524,7 @@ Public MustInherit Class VoucherBase
 
 #Region " Properties - Protected Friend "
 
-    'Friend Impliments Base XMl Voucher creator
+    ' Builds the base voucher XML that the voucher classes extend.
     Protected Friend Function VchBaseXML(Optional ByVal IsInvoice As YesNo = YesNo.Yes, Optional ByVal Party_Address As String = "", Optional ByVal _IsOptional As Boolean = False) As String
 
         Dim _XmlString As String = ""
@@ -570,8 +568,6 @@ Public MustInherit Class VoucherBase
             If _ActionType = TallyAction.Cancel Then
                 _IsCancelled = YesNo.Yes
             End If
-        Else
-            _XmlString = _XmlString & ""
         End If
 
         _XmlString = _XmlString & " ACTION=" & Chr(34) & _ActionType.ToString() & Chr(34) & ">" & vbCrLf
@@ -676,7 +672,6 @@ Public MustInherit Class VoucherBase
         Else
             _XmlString = _XmlString & String.Format("<STATENAME>{0}</STATENAME>" + vbCrLf, _state.ToString.Replace("__", "&amp;").Replace("_", " "))
         End If
-        ''''''''GSTR chnages
 
         _XmlString = _XmlString & String.Format("<CONSIGNEEPINNUMBER>{0}</CONSIGNEEPINNUMBER>" + vbCrLf, _ConsigneePANNo)
         _XmlString = _XmlString & String.Format("<COSTCENTRENAME>{0}</COSTCENTRENAME>" + vbCrLf, _CostCenterName)
@@ -743,8 +738,8 @@ Public MustInherit Class VoucherBase
             _XmlString = _XmlString & "<BASICSHIPVESSELNO>" & _TM.ConvXML(_ShipVesselNo) & "</BASICSHIPVESSELNO>" & vbCrLf
         End If
 
-        If _ShipDodumentNo <> "" Then
-            _XmlString = _XmlString & "<BASICSHIPDOCUMENTNO>" & _TM.ConvXML(_ShipDodumentNo) & "</BASICSHIPDOCUMENTNO>" & vbCrLf
+        If _ShipDocumentNo <> "" Then
+            _XmlString = _XmlString & "<BASICSHIPDOCUMENTNO>" & _TM.ConvXML(_ShipDocumentNo) & "</BASICSHIPDOCUMENTNO>" & vbCrLf
         End If
 
         If _BillOfEntryNo <> "" Then _XmlString = _XmlString & "<BILLOFENTRYNO>" & _TM.ConvXML(_BillOfEntryNo) & "</BILLOFENTRYNO>" & vbCrLf
@@ -822,37 +817,37 @@ Public Class CSTForm
         If FormIssueType <> CSTFormType.None Then
             ' None means no issue type and omits the tag. Other members are sent with
             ' underscores turned into spaces.
-            XMLQuery &= "<CSTFORMISSUETYPE>" & Replace(FormIssueType.ToString, "_", " ") & "</CSTFORMISSUETYPE>" & vbNewLine
+            XMLQuery &= "<CSTFORMISSUETYPE>" & Replace(FormIssueType.ToString, "_", " ") & "</CSTFORMISSUETYPE>" & vbCrLf
         End If
         ' Only a supplied number is written. A missing value omits the tag rather than writing
         ' zero.
         If IssueNumber.HasValue Then
-            XMLQuery &= "<CSTFORMISSUENUMBER>" & IssueNumber & "</CSTFORMISSUENUMBER>" & vbNewLine
+            XMLQuery &= "<CSTFORMISSUENUMBER>" & IssueNumber & "</CSTFORMISSUENUMBER>" & vbCrLf
         End If
         If FormRecvType <> CSTFormType.None Then
-            XMLQuery &= "<CSTFORMRECVTYPE>" & Replace(FormRecvType.ToString, "_", " ") & "</CSTFORMRECVTYPE>" & vbNewLine
+            XMLQuery &= "<CSTFORMRECVTYPE>" & Replace(FormRecvType.ToString, "_", " ") & "</CSTFORMRECVTYPE>" & vbCrLf
         End If
         If IssueSeriesNum.HasValue Then
-            XMLQuery &= "<CSTFORMISSUESERIESNUM>" & IssueSeriesNum & "</CSTFORMISSUESERIESNUM>" & vbNewLine
+            XMLQuery &= "<CSTFORMISSUESERIESNUM>" & IssueSeriesNum & "</CSTFORMISSUESERIESNUM>" & vbCrLf
         End If
     End Sub
     Public Sub New(FormRecvType As CSTFormType, RecvDate As Date?, RecvNum As String, RecvSeriesNum As String)
         If RecvDate.HasValue Then
-            XMLQuery &= "<CSTFORMRECVDATE>" & Format(RecvDate, "yyyyMMdd") & "</CSTFORMRECVDATE>" & vbNewLine
+            XMLQuery &= "<CSTFORMRECVDATE>" & Format(RecvDate, "yyyyMMdd") & "</CSTFORMRECVDATE>" & vbCrLf
         End If
         ' The receipt form always carries an empty CSTFORMISSUETYPE element, placed after the
         ' receipt date and before the receipt type.
-        XMLQuery &= "<CSTFORMISSUETYPE/>" & vbNewLine
+        XMLQuery &= "<CSTFORMISSUETYPE/>" & vbCrLf
         If FormRecvType <> CSTFormType.None Then
-            XMLQuery &= "<CSTFORMRECVTYPE>" & Replace(FormRecvType.ToString, "_", " ") & "</CSTFORMRECVTYPE>" & vbNewLine
+            XMLQuery &= "<CSTFORMRECVTYPE>" & Replace(FormRecvType.ToString, "_", " ") & "</CSTFORMRECVTYPE>" & vbCrLf
         End If
         ' Nothing omits the tag, but an empty string still writes an empty element. The text
         ' is written without ConvXML.
         If RecvNum IsNot Nothing Then
-            XMLQuery &= "<CSTFORMRECVNUMBER>" & RecvNum & "</CSTFORMRECVNUMBER>" & vbNewLine
+            XMLQuery &= "<CSTFORMRECVNUMBER>" & RecvNum & "</CSTFORMRECVNUMBER>" & vbCrLf
         End If
         If RecvSeriesNum IsNot Nothing Then
-            XMLQuery &= "<CSTFORMRECVSERIESNUM>" & RecvSeriesNum & "</CSTFORMRECVSERIESNUM>" & vbNewLine
+            XMLQuery &= "<CSTFORMRECVSERIESNUM>" & RecvSeriesNum & "</CSTFORMRECVSERIESNUM>" & vbCrLf
         End If
     End Sub
     Public Function CreateXML() As String
