@@ -26,11 +26,7 @@ Partial Public Class clsDebitNote
     ''' total is not above 0, no row is changed.
     ''' </summary>
     Public Sub CalculateGSTAssessableValue(ByVal R As DataRow, ByRef _InvoiceItemGSTList As List(Of InvoiceGSTItem), ByVal Item_Total As Decimal, ByVal iRoundOffDecimal As UInt16)
-        Dim Tot As Decimal = 0
-        Dim IsNoTax As Boolean = False
-        Dim igstamount As Decimal, rate As Double, newFormulaValue As Object
-
-        newFormulaValue = R("newformula")
+        Dim rate As Double, newFormulaValue As Object
 
         rate = _Connection.CheckNull(R("rate"), GetType(Double), False)
 
@@ -106,10 +102,8 @@ Partial Public Class clsDebitNote
         Dim MaxOrder As Integer
         Dim MaxOrderForIndirectTax As Integer
         Dim subtype As String
-        Dim sqlstr As String
         Dim SelectRows() As DataRow
         Dim SelectRow, SelectRowTaxId As DataRow
-        Dim newFormulaValue As Decimal
 
         ' MaxOrder is the order of the taxid -20 row. Both this and the indirect-tax maximum below
         ' are read before any GST row is added, so the reordering at the end sees the table as it
@@ -133,19 +127,15 @@ Partial Public Class clsDebitNote
                 Dim formulaValue As Decimal = 0
                 Select Case R1("taxtypeid")
                     Case 8  'igst 
-                        sqlstr = "igstamount"
                         formulaValue = _InvoiceItemGSTList.Select(Function(e) e.igstamount).Sum
 
                     Case 9  'cgst 
-                        sqlstr = "cgstamount"
                         formulaValue = _InvoiceItemGSTList.Select(Function(e) e.cgstamount).Sum
 
                     Case 10  'sgst
-                        sqlstr = "sgstamount"
                         formulaValue = _InvoiceItemGSTList.Select(Function(e) e.sgstamount).Sum
 
                     Case 11  'gtscess
-                        sqlstr = "gstcessamount"
                         formulaValue = _InvoiceItemGSTList.Select(Function(e) e.gstcessamount).Sum
                 End Select
 
@@ -187,11 +177,7 @@ Partial Public Class clsDebitNote
                 Else
                     SelectRows = dt.Select("taxid =" & _Connection.CheckNull(R1("taxid"), GetType(Integer), False))
                     If SelectRows.Length > 0 Then
-                        With SelectRows(0)
-                            SelectRow = SelectRows(0)
-                        End With
-                        If SelectRow("taxid") = "-20" Then
-                        End If
+                        SelectRow = SelectRows(0)
                         ' The row's amount is overwritten even when the summed amount is 0, so an
                         ' earlier amount does not linger.
                         SelectRow("newformulavalue") = formulaValue
@@ -253,7 +239,7 @@ Partial Public Class clsDebitNote
                 ' after the method returns.
                 dv.RowFilter = "itemid=" & ItmP.ItemID
                 ' Ascending batchid is taken as oldest first.
-                dv.Sort = "batchid ASC" & ""
+                dv.Sort = "batchid ASC"
                 Dim remainqty As Double = 0
                 Dim iTotalQty As Decimal = 0
                 If dv.Count > 0 Then

@@ -597,7 +597,7 @@ Public Class InvoiceGSTItem
 
     Public Property gstItemid() As Integer
         Get
-            Return Convert.ToInt32(Math.Round(_gstItemid, 2, MidpointRounding.AwayFromZero))
+            Return _gstItemid
         End Get
         Set(ByVal value As Integer)
             _gstItemid = value
@@ -686,7 +686,7 @@ Public Class InvoiceGSTItem
 
     Public Property invoicedetailid() As Integer
         Get
-            Return Convert.ToInt32(Math.Round(_invoicedetailid, 0))
+            Return _invoicedetailid
         End Get
         Set(ByVal value As Integer)
             _invoicedetailid = value
@@ -695,7 +695,7 @@ Public Class InvoiceGSTItem
 
     Public Property sodetailid() As Integer
         Get
-            Return Convert.ToInt32(Math.Round(_sodetailid, 2, MidpointRounding.AwayFromZero))
+            Return _sodetailid
         End Get
         Set(ByVal value As Integer)
             _sodetailid = value
@@ -704,7 +704,7 @@ Public Class InvoiceGSTItem
 
     Public Property taxtemplateid() As Integer
         Get
-            Return Convert.ToInt32(Math.Round(_taxtemplateid, 2, MidpointRounding.AwayFromZero))
+            Return _taxtemplateid
         End Get
         Set(ByVal value As Integer)
             _taxtemplateid = value
@@ -713,7 +713,7 @@ Public Class InvoiceGSTItem
 
     Public Property taxid() As Integer
         Get
-            Return Convert.ToInt32(Math.Round(_taxid, 2, MidpointRounding.AwayFromZero))
+            Return _taxid
         End Get
         Set(ByVal value As Integer)
             _taxid = value
@@ -774,7 +774,7 @@ Public Class DNBNBatchNo
 #Region "Properties"
     Public Property Batchid() As Integer
         Get
-            Return Convert.ToInt32(Math.Round(_Batchid, 0))
+            Return _Batchid
         End Get
         Set(ByVal value As Integer)
             _Batchid = value

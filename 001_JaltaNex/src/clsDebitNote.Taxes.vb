@@ -44,13 +44,11 @@ Partial Public Class clsDebitNote
             Dim vatrownumber As Integer = 0
             For Each itemrate In _InvoiceItemList.Select(Function(p) p.TaxPercentage).Distinct
                 Dim dr As DataRow
-                Dim temptaxrate As Double = itemrate
-                Dim rows() As DataRow = Nothing
-                rows = dtTaxes_VAT.Select("rate=" & temptaxrate)
+                Dim rows() As DataRow = dtTaxes_VAT.Select("rate=" & itemrate)
                 If rows.Length = 0 Then
                     ' Every distinct item rate must exist in dtTaxes_VAT, otherwise the whole
                     ' calculation stops here.
-                    Throw New Exception("Tax with Rate " & temptaxrate & "% does't exist. Please Create New Tax and try again")
+                    Throw New Exception("Tax with Rate " & itemrate & "% does't exist. Please Create New Tax and try again")
 
                 End If
                 If rows.Length <> 0 Then
@@ -75,9 +73,9 @@ Partial Public Class clsDebitNote
                     Dim VATTaxAmount As Double = 0
 
                     For Each inv In _InvoiceItemList
-                        If inv.TaxPercentage = temptaxrate Then
+                        If inv.TaxPercentage = itemrate Then
                             VATTaxableAmount = VATTaxableAmount + inv.Itemamount
-                            VATTaxAmount = VATTaxAmount + (inv.Itemamount * temptaxrate / 100)
+                            VATTaxAmount = VATTaxAmount + (inv.Itemamount * itemrate / 100)
                         End If
                     Next
                     dr("newformula") = "[" & VATTaxableAmount & "]"
@@ -100,9 +98,8 @@ Partial Public Class clsDebitNote
         dtTaxes.AcceptChanges()
 
         '*************Charges and Discount*************
-        Dim selectedcharges() As DataRow = Nothing
         ' The freight row takes the summed item BalanceAmount, not FreightTotal.
-        selectedcharges = dtTaxes.Select("taxname='" & "Item Freight Total".ToLower & "'")
+        Dim selectedcharges() As DataRow = dtTaxes.Select("taxname='" & "Item Freight Total".ToLower & "'")
         If selectedcharges.Length <> 0 Then
             For Each dr As DataRow In selectedcharges
                 dr("newformula") = "" & BalanceAmount & ""
@@ -117,8 +114,7 @@ Partial Public Class clsDebitNote
 
             For Each item In _InvoiceOtherTaxList
                 If _Connection.CheckNull(dr("taxname"), GetType(String)).ToString.ToLower = item.OtherTaxName.ToLower Then
-                    Dim TaxAmount = New Decimal
-                    TaxAmount = item.OtherTaxRate
+                    Dim TaxAmount As Decimal = item.OtherTaxRate
                     dr("newformulavalue") = TaxAmount
                     ' The amount is stored without brackets, so the placeholder loop finds no
                     ' tokens in it.
@@ -150,8 +146,7 @@ Partial Public Class clsDebitNote
                     ElseIf Val(capturedtext) = -17 Then
                         dr("newformula") = dr("newformula").ToString.Replace(selecttext, DiscountTotal)
                     Else
-                        Dim selectedrows() As DataRow = Nothing
-                        selectedrows = dtTaxes.Select("taxid=" & Val(capturedtext))
+                        Dim selectedrows() As DataRow = dtTaxes.Select("taxid=" & Val(capturedtext))
                         If selectedrows.Length <> 0 Then
                             dr("newformula") = dr("newformula").ToString.Replace(selecttext, Val(selectedrows(0).Item("newformulavalue")))
                         End If
@@ -234,7 +229,6 @@ Partial Public Class clsDebitNote
             If vatamount <> 0 Or cstamount <> 0 Then
                 For Each dr As InvoiceItem In _InvoiceItemList
                     Dim divisionAmount As Double = 1
-                    Dim totalamountWithCharges As Double = dr.Itemamount + dr.ItemFreightAmount
                     If totalamount <> 0 Then
                         divisionAmount = (dr.Itemamount) / totalamount
                     End If

@@ -84,11 +84,10 @@ Partial Public Class clsDebitNote
 
         Dim mValidateMasters As DataTable = Connection.ReturnDataTable(mSelect)
         Dim DtRows As DataRow()
-        Dim DtEx As DataTable
+        Dim DtHSNClassification As DataTable
 
         dtparty = Connection.ReturnDataTable("Select partyid, COALESCE(gstpartytype,0) gstpartytype from comn_partymaster")
         If _PartyID = 0 Then
-            DtRows = Nothing
             DtRows = mValidateMasters.Select("mtype='party' and name='" & _PartyName.ToLower.Replace("'", "''") & "'")
             If DtRows.Count = 0 Then
                 ShowExceptionERP(InvNo & "Party: " & _PartyName & " not found in database")
@@ -98,7 +97,6 @@ Partial Public Class clsDebitNote
             End If
         End If
         If _BranchID = 0 Then
-            DtRows = Nothing
             DtRows = mValidateMasters.Select("mtype='branch' and name='" & _BranchName.ToLower.Replace("'", "''") & "'")
             If DtRows.Count = 0 Then
                 ShowExceptionERP(InvNo & "Branch: [ " & _BranchName & " ] not found in database")
@@ -118,7 +116,6 @@ Partial Public Class clsDebitNote
             End If
         End If
         If _TaxTemplateID = 0 Or TaxTemplateID = -1 Then
-            DtRows = Nothing
             DtRows = mValidateMasters.Select("mtype='tt' and name='" & _TaxTemplateName.ToLower.Replace("'", "''") & "'")
             If DtRows.Count = 0 Then
                 ' A tax template name containing "none" that is not found marks the invoice as
@@ -133,7 +130,6 @@ Partial Public Class clsDebitNote
                 _TaxTemplateID = Convert.ToInt32(DtRows(0)("id"))
             End If
         End If
-        DtRows = Nothing
         DtRows = mValidateMasters.Select("mtype='vt' and name='" & SalesVoucherType.ToLower.Replace("'", "''") & "'")
         If DtRows.Count = 0 Then
             ' An unknown voucher type is not an error; it falls back to 340.
@@ -143,7 +139,6 @@ Partial Public Class clsDebitNote
         End If
 
         If _BranchStateId = 0 Then
-            DtRows = Nothing
             DtRows = mValidateMasters.Select("mtype='branch' and name='" & _BranchName.ToLower.Replace("'", "''") & "'")
             If DtRows.Count = 0 Then
                 ShowExceptionERP(InvNo & "Branch State Id: [ " & _BranchName & " ] not found in database")
@@ -153,7 +148,6 @@ Partial Public Class clsDebitNote
             End If
         End If
         If _SelectedPartyStateID = 0 Then
-            DtRows = Nothing
             DtRows = mValidateMasters.Select("mtype='party' and name='" & _PartyName.ToLower.Replace("'", "''") & "'")
             If DtRows.Count = 0 Then
                 ShowExceptionERP(InvNo & "Party State Id: [ " & _PartyName & " ] not found in database")
@@ -169,7 +163,6 @@ Partial Public Class clsDebitNote
             End If
         End If
         If _PartyID > 0 Then
-            DtRows = Nothing
             DtRows = dtparty.Select("partyid = " & _PartyID)
             If DtRows.Count > 0 Then
                 _PartyGSTTypeId = Convert.ToInt32(DtRows(0)("gstpartytype"))
@@ -209,18 +202,17 @@ Partial Public Class clsDebitNote
             End If
 
         End If
-        IsCountryIndia = _Connection.ReturnData("select * from comn_countrymaster where countryname ILIKE 'india'", GetType(Integer))
+        IndiaCountryId = _Connection.ReturnData("select * from comn_countrymaster where countryname ILIKE 'india'", GetType(Integer))
 
         ' HSN classifications are read as of the invoice date and matched to items by item_id
         ' below.
-        DtEx = Connection.ReturnDataTable("Select * from get_hsnclassificationid(0,'" & Format(InvoiceDate, "dd-MMM-yyyy") & "' )")
+        DtHSNClassification = Connection.ReturnDataTable("Select * from get_hsnclassificationid(0,'" & Format(InvoiceDate, "dd-MMM-yyyy") & "' )")
         ' CBool(-1) is True, so every GST helper call below receives True for this flag.
         IsAllowGSTImpactonTransactions = -1
         Get_SetPartySateId(PartyID, _BranchStateId, _SelectedPartyStateID)
         _InvoiceItemListGST = New List(Of InvoiceGSTItem)
         For Each r In _InvoiceItemList
             Dim mItemId As Long = 0
-            DtRows = Nothing
             ' The import name may be either the item name or the item code.
             DtRows = mValidateMasters.Select("mtype='item' and name='" & r.ItemName.ToLower.Replace("'", "''") & "' or mtype='item' and code='" & r.ItemName.ToLower.Replace("'", "''") & "'")
             If DtRows.Count = 0 Then
@@ -248,9 +240,8 @@ Partial Public Class clsDebitNote
                 ShowExceptionERP(InvNo & "Discount Percentage CanNot be Greater than 100 for Item: [ " & r.ItemName & " ]")
                 Return False
             End If
-            DtRows = Nothing
-            If Not DtEx Is Nothing Then
-                DtRows = DtEx.Select("item_id=" & mItemId)
+            If Not DtHSNClassification Is Nothing Then
+                DtRows = DtHSNClassification.Select("item_id=" & mItemId)
                 If DtRows.Count > 0 Then
                     r.hsnclassificationid = Convert.ToInt32(DtRows(0)("hsnclassificationid"))
                 End If
@@ -280,7 +271,6 @@ Partial Public Class clsDebitNote
             ' ItemID already set gets no GST row and keeps its TaxPercentage.
             If mInvoiceItem.ItemID = 0 Then
 
-                DtRows = Nothing
                 DtRows = mValidateMasters.Select("mtype='item' and name='" & mInvoiceItem.ItemName.ToLower.Replace("'", "''") & "' or mtype='item' and code='" & mInvoiceItem.ItemName.ToLower.Replace("'", "''") & "'")
                 If DtRows.Count = 0 Then
                     ShowExceptionERP(InvNo & "Item: [ " & mInvoiceItem.ItemName & " ] not found in database")
@@ -356,7 +346,7 @@ Partial Public Class clsDebitNote
                             ' ones for party GST type 3 or when setting 1027 is on, and the
                             ' billing ones otherwise. In every other case the IGST rate from the
                             ' first rate row applies. Cess is carried in both cases.
-                            If (drHSN.Length > 0 AndAlso _BranchStateId = IIf(_PartyGSTTypeId = 3 Or IsGSTCalculationOnShippingSite, _Connection.CheckNull(_ShippingStateId, GetType(Integer)), _Connection.CheckNull(_BillingStateId, GetType(Integer)))) And (IIf(_PartyGSTTypeId = 3 Or IsGSTCalculationOnShippingSite, _ShippingCountryId, _BillingCountryId) = IsCountryIndia) And Not IsCalculationBasedOnGSTAssesable Then
+                            If (drHSN.Length > 0 AndAlso _BranchStateId = IIf(_PartyGSTTypeId = 3 Or IsGSTCalculationOnShippingSite, _Connection.CheckNull(_ShippingStateId, GetType(Integer)), _Connection.CheckNull(_BillingStateId, GetType(Integer)))) And (IIf(_PartyGSTTypeId = 3 Or IsGSTCalculationOnShippingSite, _ShippingCountryId, _BillingCountryId) = IndiaCountryId) And Not IsCalculationBasedOnGSTAssesable Then
                                 objgst.igstrate = 0
                                 objgst.cgstrate = _Connection.CheckNull(drHSN(0)("cgstrate"), GetType(Decimal))
                                 objgst.sgstrate = _Connection.CheckNull(drHSN(0)("sgstrate"), GetType(Decimal))
@@ -402,7 +392,6 @@ Partial Public Class clsDebitNote
         If Not (_ClientID = 1114) Then
             For Each mDr As DataRow In _OtherFieldList.Select("")
                 If Val(mDr("fieldid")) = 0 Then
-                    DtRows = Nothing
                     DtRows = mValidateMasters.Select("mtype='otherfields' and name='" & mDr("fieldname").ToString.ToLower.Replace("'", "''") & "'")
                     If DtRows.Count = 0 Then
                         ShowExceptionERP(InvNo & "Other Field: [ " & mDr("fieldname") & " ] not found in database")
@@ -420,7 +409,6 @@ Partial Public Class clsDebitNote
 
         For Each mDr As DataRow In _OtherFieldListInvoice.Select("")
             If Val(mDr("fieldid")) = 0 Then
-                DtRows = Nothing
                 ' Invoice other fields are matched only against fields defined for SI.
                 DtRows = mValidateMasters.Select("mtype='otherfieldssi' and name='" & mDr("fieldname").ToString.ToLower.Replace("'", "''") & "'")
                 If DtRows.Count = 0 Then

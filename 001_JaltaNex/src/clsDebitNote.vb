@@ -710,7 +710,7 @@ Partial Public Class clsDebitNote : Inherits clsUtility : Implements IERP_Sales
     Dim dtBranch As DataTable = Nothing
     Dim InvNo As String = ""
     Dim _IsGSTApplicable As Boolean = False
-    Dim IsCountryIndia As Integer = 0
+    Dim IndiaCountryId As Integer = 0
 
 
     Dim IsAllowGSTImpactonTransactions As Integer = 0
